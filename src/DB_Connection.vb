@@ -1,0 +1,5 @@
+Imports System.Data.SqlClient
+
+Public Class DB_Connection
+
+End Class

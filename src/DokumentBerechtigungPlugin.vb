@@ -15,6 +15,7 @@ Public Class DokumentBerechtigungPlugin
     ''' </summary>
     Public Function Show(CurrentUser As String, Connectionstring As String, Parentform As Object) As Object Implements IPlugin.Show
             Mitarbeiternr = CurrentUser
+            sConnectionstring = Connectionstring
             Show = Nothing
             Dim frmd As New FrmData
             frmd.Text = Me.Name

@@ -22,7 +22,7 @@ dotnet build -v q -nologo "$([ "${1:-}" = start ] && echo example || echo tests)
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll $port &
 server=$!
 trap 'kill $server' EXIT
-until (: >/dev/tcp/127.0.0.1/$port) 2>/dev/null; do sleep 0.2; done
+timeout 60 bash -c "until (: >/dev/tcp/127.0.0.1/$port) 2>/dev/null; do sleep 0.2; done"
 connection="Data Source=127.0.0.1,$port;User ID=sa;Password=sa"
 if [ "${1:-}" = start ]; then
     psql -q -h 127.0.0.1 -U dok -d dokberechtigung -f example/sample.sql

@@ -121,8 +121,8 @@ Public Class C1TrueDBGrid
         If view Is Nothing Then Return
         Dim parts As New List(Of String)
         For Each col As DataGridViewColumn In MyBase.Columns
-            If col.Tag IsNot Nothing AndAlso col.Tag.ToString() <> "" Then
-                parts.Add(String.Format("[{0}] = '{1}'", col.DataPropertyName, col.Tag.ToString().Replace("'", "''")))
+            If CStr(col.Tag) <> "" Then
+                parts.Add(String.Format("[{0}] = '{1}'", col.DataPropertyName, CStr(col.Tag).Replace("'", "''")))
             End If
         Next
         view.RowFilter = String.Join(" AND ", parts)

@@ -112,8 +112,9 @@ Public Class FrmData
                 refresh_data()
 
 
-            Catch
+            Catch MyException As System.Exception
 
+                MsgBox(MyException.Message)
             End Try
 
 

@@ -74,14 +74,15 @@ Public Class PluginTests
         Dim user = NewUser()
         Dim form = Open(user)
         Dim grid As DataGridView = form.C1Daten
-        Dim click As New MouseEventArgs(MouseButtons.Right, 1, 60, grid.GetRowDisplayRectangle(1, False).Top + 2, 0)
-        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {click})
-        ' What the context menu's handler does once the user confirms.
-        Call New DB().deleteentry(Mitarbeiternr, form.C1Daten.Columns(0).Value)
-        form.refresh_data()
+        Dim rightClick As New MouseEventArgs(MouseButtons.Right, 1, 60, grid.GetRowDisplayRectangle(1, False).Top + 2, 0)
+        GetType(Control).GetMethod("OnMouseDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {rightClick})
+        Assert.Equal(1, Click(form.EintragLöschenToolStripMenuItem))
         Assert.Equal({"eins"}, Shown(form, "bemerkung"))
         Dim zwei = DirectCast(grid.DataSource, DataTable).Select("bemerkung = 'zwei'")(0)
         Assert.Equal({False, user}, {zwei("aktiv"), zwei("mutierer")})
+        ' A row typed into the grid is not stored and has no entry id: that failure is shown too.
+        Edit(grid, grid.NewRowIndex, "neu")
+        Assert.Equal(2, Click(form.EintragLöschenToolStripMenuItem))
         form.MdiParent.Close()
     End Sub
 
@@ -98,7 +99,7 @@ Public Class PluginTests
     Sub NeuerEintrag_StoresTheEntryAndQueuesItsMail()
         Dim user = NewUser()
         Dim form = Open(user)
-        Assert.Equal(0, NeuerEintrag(form, "DOK-" & user))
+        Assert.Equal(0, Click(form.NeuerEintragToolStripMenuItem, "DOK-" & user))
         Assert.Equal({"eins", "zwei", "neu"}, Shown(form, "bemerkung"))
         Dim mail = Query("SELECT empfaenger, subject FROM Mailqueue ORDER BY mailnr DESC LIMIT 1").Rows(0)
         Assert.Equal({user, "Berechtigung für Dokument DOK-" & user}, {mail(0), mail(1)})
@@ -109,16 +110,16 @@ Public Class PluginTests
     Sub NeuerEintrag_RefusesAnUnknownDocument()
         Dim form = Open(NewUser())
         Dim mails = Query("SELECT count(*) FROM Mailqueue").Rows(0)(0)
-        Assert.Equal(1, NeuerEintrag(form, "UNBEKANNT"))
+        Assert.Equal(1, Click(form.NeuerEintragToolStripMenuItem, "UNBEKANNT"))
         Assert.Equal({"eins", "zwei"}, Shown(form, "bemerkung"))
         Assert.Equal(mails, Query("SELECT count(*) FROM Mailqueue").Rows(0)(0))
         form.MdiParent.Close()
     End Sub
 
-    ' Clicks Neuer Eintrag; in the dialog that it opens, picks the user as the employee, enters the
-    ' document id and saves. Closes each message box that comes up, and the dialog if the save left
-    ' it open; returns how many message boxes there were.
-    Private Shared Function NeuerEintrag(form As FrmData, dokumentid As String) As Integer
+    ' Clicks the menu item; in the dialog that Neuer Eintrag opens, picks the user as the employee,
+    ' enters the document id and saves. Answers each message box that comes up with Yes, and closes
+    ' the dialog if the save left it open; returns how many message boxes there were.
+    Private Shared Function Click(item As ToolStripMenuItem, Optional dokumentid As String = Nothing) As Integer
         Dim boxes = 0
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
@@ -127,7 +128,7 @@ Public Class PluginTests
                 Dim dialog = Application.OpenForms.OfType(Of FrmAddDok).FirstOrDefault()
                 If box IsNot Nothing Then
                     boxes += 1
-                    box.Close()
+                    box.DialogResult = DialogResult.Yes
                 ElseIf dialog IsNot Nothing AndAlso dialog.Tag IsNot Nothing Then
                     dialog.Close()
                 ElseIf dialog IsNot Nothing Then
@@ -139,7 +140,7 @@ Public Class PluginTests
                 End If
             End Sub
         timer.Start()
-        form.NeuerEintragToolStripMenuItem.PerformClick()
+        item.PerformClick()
         timer.Dispose()
         Return boxes
     End Function

@@ -75,8 +75,6 @@ Public Class DB
 
         Dim cmd1 As New SqlCommand    ' Create a command
         Dim conn As New SqlConnection
-        Dim da_dok As New SqlClient.SqlDataAdapter("", conn)
-        Dim ds_Kalender As New System.Data.DataSet
         ' Specify that this is a stored procedure
         cmd1.CommandText = "sp_plugin_berechtigung_insertrow"
         cmd1.Parameters.Add("@Dokumentid", SqlDbType.VarChar, 255)
@@ -111,8 +109,6 @@ Public Class DB
         Finally
 
             conn.Close()
-            da_dok.Dispose()
-            ds_Kalender.Dispose()
             cmd1.Dispose()
         End Try
     End Sub
@@ -124,8 +120,6 @@ Public Class DB
 
         Dim cmd1 As New SqlCommand    ' Create a command
         Dim conn As New SqlConnection
-        Dim da_dok As New SqlClient.SqlDataAdapter("", conn)
-        Dim ds_Kalender As New System.Data.DataSet
         ' Specify that this is a stored procedure
         cmd1.CommandText = "sp_plugin_berechtigung_sendmail"
         cmd1.Parameters.Add("@empfaenger", SqlDbType.VarChar, 255)
@@ -156,8 +150,6 @@ Public Class DB
         Finally
 
             conn.Close()
-            da_dok.Dispose()
-            ds_Kalender.Dispose()
             cmd1.Dispose()
         End Try
     End Sub
@@ -168,8 +160,6 @@ Public Class DB
 
         Dim cmd1 As New SqlCommand    ' Create a command
         Dim conn As New SqlConnection
-        Dim da_dok As New SqlClient.SqlDataAdapter("", conn)
-        Dim ds_Kalender As New System.Data.DataSet
         ' Specify that this is a stored procedure
         cmd1.CommandText = "sp_plugin_berechtigung_deleteentry"
         cmd1.Parameters.Add("@mutierer", SqlDbType.VarChar, 255)
@@ -199,8 +189,6 @@ Public Class DB
         Finally
 
             conn.Close()
-            da_dok.Dispose()
-            ds_Kalender.Dispose()
             cmd1.Dispose()
         End Try
 

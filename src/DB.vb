@@ -26,7 +26,7 @@ Public Class DB
         Dim cmd1 As New SqlCommand    ' Create a command
         Dim conn As New SqlConnection
         Dim da_dok As New SqlClient.SqlDataAdapter("", conn)
-        Dim ds_Kalender As New System.Data.DataSet
+        Dim ds_dok As New System.Data.DataSet
         ' Specify that this is a stored procedure
         cmd1.CommandText = "sp_plugin_berechtigung_checkdok"
         cmd1.Parameters.Add("@Dokumentid", SqlDbType.VarChar, 255)
@@ -45,13 +45,13 @@ Public Class DB
 
             ' Execute the query 
             da_dok.SelectCommand = cmd1
-            da_dok.Fill(ds_Kalender)
+            da_dok.Fill(ds_dok)
 
-            If ds_Kalender.Tables(0).Rows(0).Item(0) = "NOK" Then
+            If ds_dok.Tables(0).Rows(0).Item(0) = "NOK" Then
                 Return False
             Else
-                subject = ds_Kalender.Tables(0).Rows(0).Item("subject")
-                body = ds_Kalender.Tables(0).Rows(0).Item("Body")
+                subject = ds_dok.Tables(0).Rows(0).Item("subject")
+                body = ds_dok.Tables(0).Rows(0).Item("Body")
                 Return True
             End If
         Catch MyException As System.Exception
@@ -61,7 +61,7 @@ Public Class DB
 
             conn.Close()
             da_dok.Dispose()
-            ds_Kalender.Dispose()
+            ds_dok.Dispose()
             cmd1.Dispose()
         End Try
 
